@@ -36,6 +36,7 @@ Namespace RemoteFunctionCalls
         ''' Every ROSpec uses this one ID, so specs are always deleted before a new one is added.
         ''' </summary>
         Protected Const ROSPEC_ID As UInt32 = 14220L
+        Protected Const MODULE_NAME As String = "LLRPControl"
         Protected Const DEFAULT_QucikScanInterval As Integer = 4000 'MS
         Protected Const DEFAULT_MusterScanInterval As Integer = 15000 'MS
         Protected Const DEFAULT_IdleInterval As Integer = 6000 'MS
@@ -668,7 +669,7 @@ Namespace RemoteFunctionCalls
                     mProcessIdleOutTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
                     mCommandQueue.Enqueue(New CtrlEvent(CtrlEventId.QuickRead))
 
-                Case CtrlEventId.DisableRead
+                Case CtrlEventId.DisableRead, CtrlEventId.WriteTagStop
                     '====================================================================
                     '   Please Note: Disable Read command is the only read command not
                     '   timed by the tread timer thread.
@@ -678,6 +679,7 @@ Namespace RemoteFunctionCalls
                         ' The flag is cleared only after a successful disable, so a reconnect then
                         ' comes back Idle.
                         mDisableReadComplete = False
+                        mEvtDisableReadComplete.Set()
                         ChangeState(CtrlState.Idle)
                     Else
                         ChangeState(CtrlState.Faulted)
@@ -1513,7 +1515,7 @@ Namespace RemoteFunctionCalls
                             HandleProductTags(ra)
                         End If
                     Case CtrlState.WritingTag
-                        HandleWriteTagRead(ra)
+                        If (WriteTagResult Is Nothing) Then HandleWriteTagRead(ra)
                 End Select
 
                 'Clear the Tag Data...
@@ -1898,6 +1900,14 @@ Namespace RemoteFunctionCalls
                 Me.New(Tag, Ant, RSSI, SerializedTID, Nothing)
             End Sub
 
+            Public Sub New(ByVal Tag As EPCMemory, ByVal Ant As Integer, ByVal RSSI As SByte, ByVal SerializedTID As ArrayList, ByVal UserMem As ArrayList)
+                EPCTag = Tag
+                Antenna = Ant
+                Me.RSSI = RSSI
+                Me.SerializedTID = SerializedTID
+                Me.UserMem = UserMem
+            End Sub
+
             ''' <summary>
             ''' SerializedTID must not be Nothing here.
             ''' </summary>
@@ -1974,6 +1984,14 @@ Namespace RemoteFunctionCalls
 
             Public Sub New(ByVal Tag As EPCMemory, ByVal Ant As Integer, ByVal RSSI As SByte, ByVal SerializedTID As ArrayList)
                 Me.New(Tag, Ant, RSSI, SerializedTID, Nothing)
+            End Sub
+
+            Public Sub New(ByVal Tag As EPCMemory, ByVal Ant As Integer, ByVal RSSI As SByte, ByVal SerializedTID As ArrayList, ByVal UserMem As ArrayList)
+                EPCTag = Tag
+                Antenna = Ant
+                Me.RSSI = RSSI
+                Me.SerializedTID = SerializedTID
+                UserMemory = UserMem
             End Sub
 
             Public ReadOnly Property SerializedTIDString() As String
@@ -2109,6 +2127,11 @@ Namespace RemoteFunctionCalls
         Public Delegate Sub WriteDataResponseDelegate(ByVal sender As LLRPControl_New, ByVal Status As Boolean, ByVal DataWritten As NorthernApex.RFID.EPCglobal.TDS.EPCEncoding, ByVal FailedMsg As String)
 
 #End Region
+
+        Public Sub New(ByVal IPAddress As String)
+            Me.New()
+            mIPAddress = IPAddress
+        End Sub
 
         ''' <summary>
         ''' Both timers are created stopped (Infinite). Their callbacks only post commands, so

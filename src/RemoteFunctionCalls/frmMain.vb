@@ -133,7 +133,7 @@ Public Class frmMain
             ' Clearing first means antenna 1 is the only antenna this code configures.
             Reader.ClearAntennaConfiguration()
             ' The configured sensitivity is negated. A setting of 70 is passed as -70 dBm.
-            Reader.SetAntennaConfiguration(antennaId:=1, isEnabled:=True, txPower_dBm:=.Ant1TxPower_dBm, rxSensitivity_dBm:=-.Ant1RxSens_dBm)
+            Reader.SetAntennaConfiguration(antennaId:=1, Enabled:=True, txPower_dBm:=.Ant1TxPower_dBm, rxSensitivity_dBm:=-.Ant1RxSens_dBm)
             ' Handlers are attached before Start so the first connection and state events are not
             ' missed.
             AddHandler Reader.ConnectionStatusChanged, AddressOf Reader_ConnectionStatusChanged
