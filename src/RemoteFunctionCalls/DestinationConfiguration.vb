@@ -1,5 +1,3 @@
-Imports SAP.Middleware.Connector
-
 Namespace RemoteFunctionCalls
 
 ''' <summary>
