@@ -661,10 +661,10 @@ Namespace NorthernApex.RFID.EPCglobal.LLRP
 
     Public Class ConnectionCloseEvent : Inherits Parameter : End Class
 
-    ' The wire: a message or parameter is its head (type code, vendor and subtype, the last two 0 unless
-    ' custom), its body length and body: the public fields in name order, a parameter as a presence flag
-    ' and the parameter, a list or array as count and items, a string as BinaryWriter writes it, any
-    ' other value as Int64. Decoding finds the class by the head among the registered ones.
+    ' The wire: a message or parameter is its head (type code; vendor and subtype, 0 unless custom; message
+    ' id, 0 for a parameter), its body length and body: the public fields in name order, a parameter as a
+    ' presence flag and the parameter, a list or array as count and items, a string as BinaryWriter writes
+    ' it, any other value as Int64. Decoding finds the class by the head among the registered ones.
     Public Class LLRPCodec
         Friend Const VENDOR As UInteger = 25882
         Private Shared ReadOnly Types As New Dictionary(Of String, Type)
@@ -695,13 +695,14 @@ Namespace NorthernApex.RFID.EPCglobal.LLRP
         End Function
 
         Private Shared Function Head(O As Object) As UInteger()
-            If TypeOf O Is CustomParameter Then Return New UInteger() {ParameterType.CustomParameter, O.VendorIdentifier, O.ParameterSubtype}
-            If TypeOf O Is CUSTOM_MESSAGE Then Return New UInteger() {MessageType.CUSTOM_MESSAGE, O.VendorIdentifier, O.MessageSubtype}
-            Return TypeHead(O.GetType())
+            Dim H As UInteger() = TypeHead(O.GetType())
+            If TypeOf O Is CustomParameter Then H = New UInteger() {ParameterType.CustomParameter, O.VendorIdentifier, O.ParameterSubtype}
+            If TypeOf O Is CUSTOM_MESSAGE Then H = New UInteger() {MessageType.CUSTOM_MESSAGE, O.VendorIdentifier, O.MessageSubtype}
+            Return {H(0), H(1), H(2), If(TypeOf O Is Message, DirectCast(O, Message).MessageID, 0UI)}
         End Function
 
         Private Shared Function Fields(T As Type) As IEnumerable(Of Reflection.FieldInfo)
-            Return T.GetFields().Where(Function(F) F.DeclaringType IsNot GetType(CustomParameter) AndAlso F.DeclaringType IsNot GetType(CUSTOM_MESSAGE)).OrderBy(Function(F) F.Name)
+            Return T.GetFields().Where(Function(F) F.DeclaringType IsNot GetType(CustomParameter) AndAlso F.DeclaringType IsNot GetType(CUSTOM_MESSAGE) AndAlso F.Name <> "MessageID").OrderBy(Function(F) F.Name)
         End Function
 
         Public Shared Sub Send(S As IO.Stream, M As Message)
@@ -733,11 +734,11 @@ Namespace NorthernApex.RFID.EPCglobal.LLRP
         End Sub
 
         Private Shared Function Take(R As IO.BinaryReader) As Object
-            Dim H As UInteger() = {R.ReadUInt32(), R.ReadUInt32(), R.ReadUInt32()}
+            Dim H As UInteger() = {R.ReadUInt32(), R.ReadUInt32(), R.ReadUInt32(), R.ReadUInt32()}
             Dim Body As Byte() = R.ReadBytes(R.ReadInt32())
             Dim T As Type = Nothing, O As Object
             SyncLock Types
-                Types.TryGetValue(String.Join("/", H), T)
+                Types.TryGetValue(String.Join("/", H.Take(3)), T)
             End SyncLock
             If T Is Nothing Then
                 O = If(H(0) = MessageType.CUSTOM_MESSAGE, New CUSTOM_MESSAGE, New CustomParameter)
@@ -749,6 +750,7 @@ Namespace NorthernApex.RFID.EPCglobal.LLRP
                     F.SetValue(O, TakeValue(B, F.FieldType))
                 Next
             End If
+            If TypeOf O Is Message Then O.MessageID = H(3)
             If TypeOf O Is CustomParameter Then
                 O.VendorIdentifier = H(1)
                 O.ParameterSubtype = H(2)
