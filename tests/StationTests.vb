@@ -159,6 +159,12 @@ Public Class StationTests
         StandIns.Reader = StandIns.Start("Reader", "", StandIns.ReaderLog)
         Assert.True(StandIns.WaitUntil(Function() Ctl("lblReaderStatus").Text = "RFID-SENSOR: OK"))
         Assert.Equal("READER STATUS: RUNNING", Ctl("lblReaderState").Text)
+        StandIns.Field("add 00000000000000000000270F E2003412012345678900A005 1")
+        Try
+            Assert.True(StandIns.WaitUntil(Function() Ctl("txtBarCode").Text = "9999"))
+        Finally
+            StandIns.Field("remove 00000000000000000000270F")
+        End Try
     End Sub
 
     <Fact>

@@ -800,9 +800,11 @@ Namespace RemoteFunctionCalls
 
                     ' mDisableReadComplete is True while a read command is in effect. It is set by
                     ' EnableRead, QuickRead and MusterRead and cleared after a successful
-                    ' DisableRead. A reconnect therefore reports a running state if reading was
-                    ' last requested, and Idle otherwise.
+                    ' DisableRead. A reconnect therefore reads again, with the ROSpec that the reset
+                    ' deleted added anew, and reports a running state if reading was last
+                    ' requested, and Idle otherwise.
                     If (mDisableReadComplete) Then
+                        HandleEnableRead()
                         If (mCurState = CtrlState.RunningMusterScan) Then
                             ChangeState(CtrlState.RunningMusterScan)
                         ElseIf (mCurState = CtrlState.RunningQuickScan) Then
