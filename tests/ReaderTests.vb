@@ -9,7 +9,7 @@ Public Class ReaderTests
     Private ReadOnly Reader As New LLRPControl_New("127.0.0.1")
     Private ReadOnly States As New List(Of LLRPControl_New.CtrlState)
     Private ReadOnly Seen As New List(Of LLRPControl_New.TagActivity)
-    Private Written As Object()
+    Private ReadOnly Written As New List(Of Object())
 
     Public Sub New()
         Reader.SetAntennaConfiguration(1, True, 22, -70)
@@ -19,7 +19,9 @@ Public Class ReaderTests
         AddHandler Reader.TagsObserved, Sub(s, tags)
                                             SyncLock Seen : Seen.AddRange(tags.Cast(Of LLRPControl_New.TagActivity)) : End SyncLock
                                         End Sub
-        AddHandler Reader.WriteDataResponse, Sub(s, ok, data, message) Written = {ok, data, message}
+        AddHandler Reader.WriteDataResponse, Sub(s, ok, data, message)
+                                                 SyncLock Written : Written.Add({ok, data, message}) : End SyncLock
+                                             End Sub
         Reader.Start()
         Assert.True(StandIns.WaitUntil(Function() Reader.IsConnected AndAlso Reader.IsIdle))
     End Sub
@@ -44,12 +46,14 @@ Public Class ReaderTests
                                   End Function, 20000)
     End Function
 
+    ''' <summary>Writes the EPC and returns the one response that follows, over two inventory rounds.</summary>
     Private Function WriteTag(epc As String) As Object()
-        Written = Nothing
+        Written.Clear()
         Dim words As UShort() = Enumerable.Range(0, 6).Select(Function(i) Convert.ToUInt16(epc.Substring(4 * i, 4), 16)).ToArray()
         Reader.StartWriteTag(1, 5000, EPCEncodingFactory.Create(&H3000US, words))
-        Assert.True(StandIns.WaitUntil(Function() Written IsNot Nothing))
-        Return Written
+        Assert.True(StandIns.WaitUntil(Function() Written.Count > 0))
+        StandIns.WaitUntil(Function() False, 2500)
+        Return Assert.Single(Written)
     End Function
 
     <Fact>
