@@ -109,16 +109,21 @@ Public Class ReaderTests
         Reader.IdleInterval = 300
         Reader.QuickScanInterval = 2500
         Reader.MusterScanInterval = 2500
+        Assert.True(Reader.DisableReadWithWait())
         Reader.EnableRead()
         Assert.True(Reached(LLRPControl_New.CtrlState.Running))
         Assert.True(Reader.DisableReadWithWait())
         StandIns.Field("add 000000000000000000000204 E2003412012345678900B003 1")
         Try
             Assert.True(Reached(LLRPControl_New.CtrlState.Idle, LLRPControl_New.CtrlState.RunningQuickScan, LLRPControl_New.CtrlState.Idle, LLRPControl_New.CtrlState.RunningMusterScan))
+            StandIns.Field("quit")
+            Assert.True(Reached(LLRPControl_New.CtrlState.RunningMusterScan, LLRPControl_New.CtrlState.Faulted))
+            StandIns.Reader = StandIns.Start("Reader", "", StandIns.ReaderLog)
         Finally
             StandIns.Field("remove 000000000000000000000204")
         End Try
-        Assert.True(Reached(LLRPControl_New.CtrlState.RunningMusterScan, LLRPControl_New.CtrlState.Idle))
+        ' The muster goes on after the reconnect and ends as a muster does.
+        Assert.True(Reached(LLRPControl_New.CtrlState.RunningMusterScan, LLRPControl_New.CtrlState.Faulted, LLRPControl_New.CtrlState.RunningMusterScan, LLRPControl_New.CtrlState.Idle))
     End Sub
 
     <Fact>

@@ -141,13 +141,14 @@ Public Class StationTests
         Try
             Using StandIns.CloseBoxes(boxes)
                 Reopen()
-                Assert.True(StandIns.WaitUntil(Function() boxes.Count = 2))
+                Assert.True(StandIns.WaitUntil(Function() boxes.Count > 0))
+                StandIns.WaitUntil(Function() False, 1500)
             End Using
         Finally
             StandIns.Field("remove 000000000000000000001268")
             StandIns.Field("remove 000000000000000000001269")
         End Try
-        Assert.All(boxes, Sub(c) Assert.Equal("EXCEPTION: Tag(s) Detected at OPG", c))
+        Assert.Equal("EXCEPTION: Tag(s) Detected at OPG", Assert.Single(boxes))
         Assert.Equal(before, Lookups())
     End Sub
 

@@ -127,7 +127,7 @@ Public Class AppConfig
         RFID_SearchMode = DEFAULT_RFID_SEARCH_MODE
         RFID_Session = DEFAULT_RFID_SESSION
 
-        UseAudio = True
+        UseAudio = DEFAULT_USE_AUDIO
 
         Ant1TxPower_dBm = DEFAULT_ANT_TX_POWER
         Ant1RxSens_dBm = DEFAULT_ANT_RX_SENS

@@ -113,6 +113,10 @@ Namespace RemoteFunctionCalls
         ''' This is True while a read command is in effect and False after a successful DisableRead.
         ''' </summary>
         Private mDisableReadComplete As Boolean
+        ''' <summary>
+        ''' The running state of the last read command, which a reconnect restores.
+        ''' </summary>
+        Private mReadState As CtrlState
         Protected Const ThreadSleep As Integer = 250
 
 
@@ -356,7 +360,7 @@ Namespace RemoteFunctionCalls
         End Function
 
         Public Function GetAntennaList() As Hashtable
-            If (Not mAntennaConfig Is Nothing OrElse mAntennaConfig.Count > 0) Then
+            If (Not mAntennaConfig Is Nothing AndAlso mAntennaConfig.Count > 0) Then
                 Return mAntennaConfig
             Else
                 Return Nothing
@@ -549,6 +553,7 @@ Namespace RemoteFunctionCalls
                         mProcessIdleOutTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
 
                         mDisableReadComplete = True
+                        mReadState = CtrlState.RunningQuickScan
 
                         ' With no data, the current filter is kept. The QuickRead queued by
                         ' IdleTimeExpired carries no data, so the seen list survives the automatic
@@ -594,6 +599,7 @@ Namespace RemoteFunctionCalls
                     ' MusterRead is not gated on state. It also starts directly after a quick
                     ' scan's DisableRead.
                     mDisableReadComplete = True
+                    mReadState = CtrlState.RunningMusterScan
 
                     mProcessIdleOutTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
                     If Not e.Data Is Nothing Then
@@ -625,6 +631,7 @@ Namespace RemoteFunctionCalls
 
                     AppLogger.LogMsg(LogLevel.Info, "LLRPControl:ThreadMain_HandleCommand - Enable Read Initiated.")
                     mDisableReadComplete = True
+                    mReadState = CtrlState.Running
 
                     If Not e.Data Is Nothing Then
                         Select Case DirectCast(e.Data, InventoryFilterType)
@@ -802,12 +809,13 @@ Namespace RemoteFunctionCalls
                     ' EnableRead, QuickRead and MusterRead and cleared after a successful
                     ' DisableRead. A reconnect therefore reads again, with the ROSpec that the reset
                     ' deleted added anew, and reports a running state if reading was last
-                    ' requested, and Idle otherwise.
+                    ' requested, and Idle otherwise. The state is that of the last read command, kept
+                    ' in mReadState because mCurState is Initializing here.
                     If (mDisableReadComplete) Then
                         HandleEnableRead()
-                        If (mCurState = CtrlState.RunningMusterScan) Then
+                        If (mReadState = CtrlState.RunningMusterScan) Then
                             ChangeState(CtrlState.RunningMusterScan)
-                        ElseIf (mCurState = CtrlState.RunningQuickScan) Then
+                        ElseIf (mReadState = CtrlState.RunningQuickScan) Then
                             ChangeState(CtrlState.RunningQuickScan)
                         Else
                             ChangeState(CtrlState.Running)
@@ -967,7 +975,7 @@ Namespace RemoteFunctionCalls
                     End If
                 End If
             Else
-                ErrorMsg = DirectCast(ResponseMsg, ERROR_MESSAGE)
+                If (ErrorMsg Is Nothing) Then ErrorMsg = DirectCast(ResponseMsg, ERROR_MESSAGE)
                 If (Not ErrorMsg Is Nothing) Then
                     AppLogger.LogMsg(LogLevel.Warning, "LLRPControl:EnableImpinjExtensions() - Error {0}: {1}, Desc: {2}", CUShort(ErrorMsg.LLRPStatus.StatusCode), ErrorMsg.LLRPStatus.StatusCode.ToString, ErrorMsg.LLRPStatus.ErrorDescription)
                 Else
@@ -1414,6 +1422,7 @@ Namespace RemoteFunctionCalls
                     EPCTag = Nothing
                     SerializedTID = Nothing
                     RSSI = 0
+                    WriteTagResult = Nothing
 
                     For Each Prm As Parameter In TRD.SubParameters
                         Select Case CType(Prm.Type, ParameterType)
@@ -1517,7 +1526,8 @@ Namespace RemoteFunctionCalls
                             HandleProductTags(ra)
                         End If
                     Case CtrlState.WritingTag
-                        If (WriteTagResult Is Nothing) Then HandleWriteTagRead(ra)
+                        ' Only a report in which no entry carried a write result is the first phase.
+                        If (ra.Count = TRDList.Count) Then HandleWriteTagRead(ra)
                 End Select
 
                 'Clear the Tag Data...
@@ -1572,7 +1582,7 @@ Namespace RemoteFunctionCalls
             ' it queues IdleTimeExpired, which starts the next quick scan. With the defaults, an
             ' area without tags is scanned for 4 s out of roughly every 10 s.
             mProcessIdleOutTimer.Change(mIdle_Interval_MS, System.Threading.Timeout.Infinite)
-            mLLRPComm.DisableROSpec(mROSpec.ROSpecID)
+            If (Not mROSpec Is Nothing) Then mLLRPComm.DisableROSpec(mROSpec.ROSpecID)
             Return DeleteAllSpecs()
         End Function
 
@@ -1698,6 +1708,7 @@ Namespace RemoteFunctionCalls
                     mCommandQueue.Enqueue(New CtrlEvent(CtrlEventId.TagWritten, UserData))
                 Else
                     AppLogger.LogMsg(LogLevel.Error, "LLRPControl:WriteTag Response Received, but failed to write all words. Write {0} words. Error - {1}", WriteResult.NumWordsWritten, WriteResult.Result.ToString())
+                    mCommandQueue.Enqueue(New CtrlEvent(CtrlEventId.TagWriteFailed, String.Format("Failed to write all words. Wrote {0} words.", WriteResult.NumWordsWritten)))
                 End If
 
             Else

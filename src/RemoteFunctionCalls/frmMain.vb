@@ -445,9 +445,8 @@ Public Class frmMain
         Try
 
             For Each ActivityValue As LLRPControl_New.TagActivity In tagList
-                ' This check sits inside the loop, so with three tags in view the warning box
-                ' opens three times. The lookup branch below runs only when exactly one tag is in
-                ' the list.
+                ' The warning opens once for the whole list. The lookup branch below runs only
+                ' when exactly one tag is in the list.
                 If tagList.Count > 1 Then
                     BigMessageBox.Show("Multiple Tags Detected." & vbCrLf &
                                        "One Tag Only Allowed." & vbCrLf &
@@ -456,6 +455,7 @@ Public Class frmMain
                                        MessageBoxButtons.OK,
                                        MessageBoxIcon.Exclamation,
                                        MessageBoxDefaultButton.Button1)
+                    Exit For
 
                 ElseIf tagList.Count >= 1 Then
 
