@@ -1138,7 +1138,7 @@ Namespace RemoteFunctionCalls
 
             Dim ResponseMsg As Message = Nothing
             Dim ErrorMsg As ERROR_MESSAGE = Nothing
-            mLLRPComm.SendMessage(SetCfg, ResponseMsg)
+            mLLRPComm.SendMessage(SetCfg, ResponseMsg, ErrorMsg)
 
             Dim IsOK As Boolean = False
             If (Not ResponseMsg Is Nothing) Then
@@ -1153,7 +1153,7 @@ Namespace RemoteFunctionCalls
                     End If
                 End If
             Else
-                ErrorMsg = DirectCast(ResponseMsg, ERROR_MESSAGE)
+                If (ErrorMsg Is Nothing) Then ErrorMsg = DirectCast(ResponseMsg, ERROR_MESSAGE)
                 If (Not ErrorMsg Is Nothing) Then
                     AppLogger.LogMsg(LogLevel.Warning, "SetReaderConfiguration:EnableImpinjExtensions() - Error {0}: {1}, Desc: {2}", CUShort(ErrorMsg.LLRPStatus.StatusCode), ErrorMsg.LLRPStatus.StatusCode.ToString, ErrorMsg.LLRPStatus.ErrorDescription)
                 Else
@@ -1171,7 +1171,7 @@ Namespace RemoteFunctionCalls
 
             Dim Response As Message = Nothing
             Dim ErrorMsg As ERROR_MESSAGE = Nothing
-            mLLRPComm.SendMessage(SetCfg, Response)
+            mLLRPComm.SendMessage(SetCfg, Response, ErrorMsg)
 
             Dim IsOK As Boolean = False
             If (Not Response Is Nothing) Then
