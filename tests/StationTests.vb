@@ -66,6 +66,7 @@ Public Class StationTests
         Click("btnGetSandRueck")
         Assert.Equal("0000081235", Ctl("lblGetSandRueckStatus").Text)
         Assert.Equal("Rückmeldung erfolgreich.", Ctl("lblConfirmationRslt").Text)
+        Assert.True(StandIns.WaitUntil(Function() StandIns.Lines(StandIns.SapLog, "0000081235 confirmed") > 0))
         Dim confirmations As Integer = StandIns.Lines(StandIns.SapLog, "CALL ZRFC_PM_DATA_TRANSMISSION")
 
         Ctl("txtBarCode").Text = "9999"
