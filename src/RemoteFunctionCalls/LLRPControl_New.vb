@@ -300,18 +300,17 @@ Namespace RemoteFunctionCalls
         ''' inactive.
         ''' </summary>
         Public Sub SetAntennaConfiguration(ByVal AntennaId As Integer, ByVal Enabled As Boolean, ByVal TxPower_dBm As Double, ByVal RxSensitivity_dBm As Integer)
-            Dim Id As Integer = AntennaId
             If (mAntennaConfig.Contains(AntennaId)) Then
                 Dim AC As AntennaControl = DirectCast(mAntennaConfig(AntennaId), AntennaControl)
-                AC.AntId = CType(Id, UShort)
-                AC.RFIDAntenna = CType(Id, UShort)
+                AC.AntId = CType(AntennaId, UShort)
+                AC.RFIDAntenna = CType(AntennaId, UShort)
                 AC.Enabled = Enabled
                 AC.TxPower_dBm = TxPower_dBm
                 AC.RxSensitivity_dBm = RxSensitivity_dBm
             Else
                 Dim AC As New AntennaControl
-                AC.AntId = CType(Id, UShort)
-                AC.RFIDAntenna = CType(Id, UShort)
+                AC.AntId = CType(AntennaId, UShort)
+                AC.RFIDAntenna = CType(AntennaId, UShort)
                 AC.Enabled = Enabled
                 AC.Active = False
                 AC.TxPower_dBm = TxPower_dBm
@@ -576,9 +575,9 @@ Namespace RemoteFunctionCalls
                         ' The count restarts so the quick scan timeout judges only this scan.
                         mQuickScan_TagCount = 0
                         If (HandleEnableRead()) Then
-                            AppLogger.LogMsg(LogLevel.Info, "LLRPControl:ThreadMain_HandleCommand - Start Quick Scan. Interval-{0}, IdleInterval-{1}", CType(mQuickScan_Interval_MS, Object).ToString(), CType(mIdle_Interval_MS, Object).ToString())
+                            AppLogger.LogMsg(LogLevel.Info, "LLRPControl:ThreadMain_HandleCommand - Start Quick Scan. Interval-{0}, IdleInterval-{1}", mQuickScan_Interval_MS.ToString(), mIdle_Interval_MS.ToString())
                             ' The quick scan timer is one-shot, and its handler ends the scan.
-                            mQuickScanTimer.Change(mQuickScan_Interval_MS, -1)
+                            mQuickScanTimer.Change(mQuickScan_Interval_MS, System.Threading.Timeout.Infinite)
 
                             ChangeState(CtrlState.RunningQuickScan)
                         Else
@@ -893,7 +892,7 @@ Namespace RemoteFunctionCalls
         End Sub
 
         Private Sub QuickScanTimeoutHandler(ByVal data As Object)
-            ' The timer is one-shot (period -1) and is stopped again so it cannot fire twice.
+            ' The timer is one-shot (period Infinite) and is stopped again so it cannot fire twice.
             ' DisableRead is queued before MusterRead, so the scan returns to Idle first.
             ' MusterRead then stops the idle timer that DisableRead armed.
             mQuickScanTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
@@ -993,7 +992,7 @@ Namespace RemoteFunctionCalls
                 For Each p As Parameter In Params
                     ' Parameters other than Identification are ignored. Success only means the
                     ' request returned, even if no ID was found.
-                    Select Case CType(p.Type, ParameterType)
+                    Select Case p.Type
                         Case ParameterType.Identification
                             Dim ID As Identification = DirectCast(p, Identification)
                             Select Case ID.IDType
@@ -1112,9 +1111,8 @@ Namespace RemoteFunctionCalls
             AntConfig.RFTransmitter.Add(New RFTransmitter(1, 0, txPowerIdx))
 
             Dim InvCmd As New C1G2InventoryCommand(False)
-            ' 1000 is the same value as RFIDModeIdentifier.AutoSet. The singulation session here
-            ' is 1, while BuildROSpec uses the configured session.
-            InvCmd.SubParameters.Add(New C1G2RFControl(1000, 0))
+            ' The singulation session here is 1, while BuildROSpec uses the configured session.
+            InvCmd.SubParameters.Add(New C1G2RFControl(CUShort(RFIDMode.RFIDModeIdentifier.AutoSet), 0))
             InvCmd.SubParameters.Add(New C1G2SingulationControl(1, 10, 0))
             InvCmd.SubParameters.Add(New ImpinjInventorySearchMode(ImpinjInventorySearchType.DualTarget))
 
@@ -1223,7 +1221,7 @@ Namespace RemoteFunctionCalls
                             mMusteringStopWatch.Restart()
                         End If
 
-                        AppLogger.LogMsg(LogLevel.Info, "LLRPControl:ROAccessReportReceived() - Event Observed, {0} tags reported. LLRPStart={1}", CType(ROAccessReport.TagReportData.Count, Object).ToString(), mLlrpStartedAt)
+                        AppLogger.LogMsg(LogLevel.Info, "LLRPControl:ROAccessReportReceived() - Event Observed, {0} tags reported. LLRPStart={1}", ROAccessReport.TagReportData.Count.ToString(), mLlrpStartedAt)
                     End If
 
                     ' The enqueue waits at most 250 ms, so a stalled control thread cannot hold up
@@ -1425,7 +1423,7 @@ Namespace RemoteFunctionCalls
                     WriteTagResult = Nothing
 
                     For Each Prm As Parameter In TRD.SubParameters
-                        Select Case CType(Prm.Type, ParameterType)
+                        Select Case Prm.Type
                             Case ParameterType.AntennaID
                                 AntennaId = DirectCast(Prm, NorthernApex.RFID.EPCglobal.LLRP.AntennaID).AntennaID
                             Case ParameterType.PeakRSSI
@@ -1522,7 +1520,7 @@ Namespace RemoteFunctionCalls
                             ' The parts are not zero-padded. For example, 9:05:03.007 is logged as
                             ' "9:5:3:7".
                             Dim tmp As String = Now.Hour.ToString & ":" & Now.Minute.ToString & ":" & Now.Second.ToString & ":" & Now.Millisecond.ToString
-                            AppLogger.LogMsg(LogLevel.Info, "LLRPControlHandleTagReport - {0} TAGS processed HOST SEND requests, LLRP Date/Time = {1}", CType(ra.Count, Object).ToString, tmp)
+                            AppLogger.LogMsg(LogLevel.Info, "LLRPControlHandleTagReport - {0} TAGS processed HOST SEND requests, LLRP Date/Time = {1}", ra.Count.ToString, tmp)
                             HandleProductTags(ra)
                         End If
                     Case CtrlState.WritingTag
