@@ -59,7 +59,7 @@ Public Class ReaderTests
     <Fact>
     Public Sub TheReaderReportsItsIdentityAndReadsOnlyEnabledAntennas()
         Assert.Equal("IMPINJ", Reader.MfrName)
-        Assert.Equal("REV_C_2", Reader.ModeName)
+        Assert.Equal("REV_C_2", Reader.ModelName)
         Assert.NotEqual("UNCONFIGURED", Reader.FirmwareVersion)
         Assert.NotEmpty(Reader.SerialNumber)
         Assert.Matches("^MAC48-([0-9A-F]{2}-){5}[0-9A-F]{2}$", Reader.Id)

@@ -37,7 +37,7 @@ Namespace RemoteFunctionCalls
         ''' </summary>
         Protected Const ROSPEC_ID As UInt32 = 14220L
         Protected Const MODULE_NAME As String = "LLRPControl"
-        Protected Const DEFAULT_QucikScanInterval As Integer = 4000 'MS
+        Protected Const DEFAULT_QuickScanInterval As Integer = 4000 'MS
         Protected Const DEFAULT_MusterScanInterval As Integer = 15000 'MS
         Protected Const DEFAULT_IdleInterval As Integer = 6000 'MS
         Protected Const MIN_WAKEUP_INTERVAL_MS As Integer = 250
@@ -172,7 +172,7 @@ Namespace RemoteFunctionCalls
             End Get
         End Property
 
-        Public ReadOnly Property ModeName() As String
+        Public ReadOnly Property ModelName() As String
             Get
                 Select Case mModelNameCode
                     Case 0 ',ARConstants.UNCONFIGURED_NAME_CODE
@@ -1147,15 +1147,15 @@ Namespace RemoteFunctionCalls
                     If (SetCfgResp.LLRPStatus.StatusCode = StatusCode.M_Success) Then
                         IsOK = True
                     Else
-                        AppLogger.LogMsg(LogLevel.Warning, "SetReaderConfiguration:EnableImpinjExtensions() - Error {0}", SetCfgResp.LLRPStatus.ToString)
+                        AppLogger.LogMsg(LogLevel.Warning, "LLRPControl:SetReaderConfiguration() - Error {0}", SetCfgResp.LLRPStatus.ToString)
                     End If
                 End If
             Else
                 If (ErrorMsg Is Nothing) Then ErrorMsg = DirectCast(ResponseMsg, ERROR_MESSAGE)
                 If (Not ErrorMsg Is Nothing) Then
-                    AppLogger.LogMsg(LogLevel.Warning, "SetReaderConfiguration:EnableImpinjExtensions() - Error {0}: {1}, Desc: {2}", CUShort(ErrorMsg.LLRPStatus.StatusCode), ErrorMsg.LLRPStatus.StatusCode.ToString, ErrorMsg.LLRPStatus.ErrorDescription)
+                    AppLogger.LogMsg(LogLevel.Warning, "LLRPControl:SetReaderConfiguration() - Error {0}: {1}, Desc: {2}", CUShort(ErrorMsg.LLRPStatus.StatusCode), ErrorMsg.LLRPStatus.StatusCode.ToString, ErrorMsg.LLRPStatus.ErrorDescription)
                 Else
-                    AppLogger.LogMsg(LogLevel.Error, "SetReaderConfiguration:EnableImpinjExtensions() - Failed")
+                    AppLogger.LogMsg(LogLevel.Error, "LLRPControl:SetReaderConfiguration() - Failed")
                 End If
             End If
 
@@ -1616,10 +1616,10 @@ Namespace RemoteFunctionCalls
 
             '=========================================================================================================================================================================
             'AccessSpec - Start Trigger is triggered immediatly after AccessSpec Enabled. Stop trigger waits for the execution count = 1. Start trigger restarts counter the count.
-            Dim mWordList As New List(Of System.UInt16)(DirectCast(TagDataToWrite, EPCMemory).GetFullData)
+            Dim WordList As New List(Of System.UInt16)(DirectCast(TagDataToWrite, EPCMemory).GetFullData)
             ' This writes the full PC+EPC data from word 1 of the EPC bank, which is the PC word.
             ' Opspec ID 3 is used and the access password is 0.
-            AccessCommand.SubParameters.Add(New C1G2Write(3, 0, C1G2MemoryBank.EPC, 1, mWordList))
+            AccessCommand.SubParameters.Add(New C1G2Write(3, 0, C1G2MemoryBank.EPC, 1, WordList))
 
 
             '=========================================================================================================================================================================
@@ -1854,7 +1854,7 @@ Namespace RemoteFunctionCalls
                 DenseReader_M8 = 3
                 MaxMiller = 4
                 AutoSet = 1000
-                AutoSet_Statid = 1002
+                AutoSet_Static = 1002
                 AutoSet_Static_Fast = 1003
                 AutoSet_Static_DRM = 1004
             End Enum
@@ -2159,7 +2159,7 @@ Namespace RemoteFunctionCalls
             '                   △   IdleInterval        = 6000 ms
 
             'IMPORTANT CURRENTLY MUST BE LARGER THAN TagReportContentSelector ROReportTrigger
-            mQuickScan_Interval_MS = DEFAULT_QucikScanInterval
+            mQuickScan_Interval_MS = DEFAULT_QuickScanInterval
             mMusterScan_Interval_MS = DEFAULT_MusterScanInterval
             mIdle_Interval_MS = DEFAULT_IdleInterval
 

@@ -93,7 +93,7 @@ Public Class frmMain
                 Case "AutoSet"
                     PfMode.ReaderMode = LLRPControl_New.RFIDMode.RFIDModeIdentifier.AutoSet
                 Case "AutoSet_Static"
-                    PfMode.ReaderMode = LLRPControl_New.RFIDMode.RFIDModeIdentifier.AutoSet_Statid
+                    PfMode.ReaderMode = LLRPControl_New.RFIDMode.RFIDModeIdentifier.AutoSet_Static
                 Case "AutoSet_Static_Fast"
                     PfMode.ReaderMode = LLRPControl_New.RFIDMode.RFIDModeIdentifier.AutoSet_Static_Fast
                 Case "AutoSet_Static_DRM"

@@ -1,6 +1,6 @@
 ' Replacement of the maker's RFID tables, reader names and tag memory classes: only the members the program calls.
 
-' Names MfrName/ModeName return. Global namespace: in a caller importing NorthernApex.RFID, a
+' Names MfrName/ModelName return. Global namespace: in a caller importing NorthernApex.RFID, a
 ' member IMPINJ there would lose to the namespace NorthernApex.RFID.Impinj.
 Public Module ReaderNames
     Public Const UNCONFIGURED As String = "UNCONFIGURED"
