@@ -131,19 +131,19 @@ Public Class AppConfig
 
         Ant1TxPower_dBm = DEFAULT_ANT_TX_POWER
         Ant1RxSens_dBm = DEFAULT_ANT_RX_SENS
-        Ant1Enabled = True
+        Ant1Enabled = DEFAULT_ANT_ENABLED
 
         Ant2TxPower_dBm = DEFAULT_ANT_TX_POWER
         Ant2RxSens_dBm = DEFAULT_ANT_RX_SENS
-        Ant2Enabled = True
+        Ant2Enabled = DEFAULT_ANT_ENABLED
 
         Ant3TxPower_dBm = DEFAULT_ANT_TX_POWER
         Ant3RxSens_dBm = DEFAULT_ANT_RX_SENS
-        Ant3Enabled = True
+        Ant3Enabled = DEFAULT_ANT_ENABLED
 
         Ant4TxPower_dBm = DEFAULT_ANT_TX_POWER
         Ant4RxSens_dBm = DEFAULT_ANT_RX_SENS
-        Ant4Enabled = True
+        Ant4Enabled = DEFAULT_ANT_ENABLED
     End Sub
 
     Public Sub New()
