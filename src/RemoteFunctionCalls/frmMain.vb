@@ -238,7 +238,7 @@ Public Class frmMain
     Private Sub btnGetSandRueck_Click(sender As Object, e As EventArgs) Handles btnGetSandRueck.Click
 
         ' Uses the text box contents, which a new tag read also overwrites.
-        getBarCodeToRonConfirmSand()
+        getBarCodeToRunConfirmSand()
 
     End Sub
 
@@ -294,7 +294,7 @@ Public Class frmMain
 
     End Sub
 
-    Private Sub getBarCodeToRonConfirmSand()
+    Private Sub getBarCodeToRunConfirmSand()
 
         Dim [function] As IRfcFunction = dest.Repository.CreateFunction("TH_POINT_LIST")
         [function].SetValue("BARCODE_NUMBER", txtBarCode.Text)
@@ -472,7 +472,7 @@ Public Class frmMain
 
                         txtBarCode.Text = strMsg
                         If strMsg <> "NO TAG" Then
-                            getBarCodeToRonConfirmSand()
+                            getBarCodeToRunConfirmSand()
                         End If
 
                     End If
@@ -501,7 +501,7 @@ Public Class frmMain
 
     Private Event GetSandRueck As TextReceivedHandler
 
-    Private Delegate Sub TextReceivedHandler(ByVal Ruek As String)
+    Private Delegate Sub TextReceivedHandler(ByVal Rueck As String)
 
 #End Region
 
